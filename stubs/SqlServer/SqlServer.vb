@@ -58,7 +58,8 @@ Public Module SqlServer
                     Dim mensaje As New MemoryStream, cabecera() As Byte
                     Do
                         cabecera = Leer(red, 8)
-                        mensaje.Write(Leer(red, cabecera(2) * 256 + cabecera(3) - 8), 0, cabecera(2) * 256 + cabecera(3) - 8)
+                        Dim parte = Leer(red, cabecera(2) * 256 + cabecera(3) - 8)
+                        mensaje.Write(parte, 0, parte.Length)
                     Loop Until (cabecera(1) And 1) = 1
                     If cabecera(1) = 3 Then Continue Do
                     If (cabecera(1) And 8) <> 0 AndAlso enTransaccion Then
