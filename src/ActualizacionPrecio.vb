@@ -47,7 +47,7 @@ Public Class ActualizacionPrecio
         ImporteFijo = ImporteFijo.Replace(".", "")
         ImporteFijo = ImporteFijo.Replace(",", ".")
         Try
-            If PorcenProcesar > 0 Then
+            If Val(PorcenProcesar) <> 0 Then
                 comando.Parameters.AddWithValue("@porcentaje", Decimal.Parse(PorcenProcesar, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture))
                 sql = "UPDATE PRECIO SET PRECIOVENTA = PRECIOVENTA + round(((CAST(PRECIOVENTA AS NUMERIC) * @porcentaje) / 100)," & CanDecimales & ") " _
                 & "FROM PRECIO PC, FAMILIA F, LINEA L, RUBRO R, PRODUCTOS P, PROVEEDOR PR, SUCURSAL S, TIPOLISTA TL " _
@@ -80,7 +80,7 @@ Public Class ActualizacionPrecio
             comando.CommandText = sql
             comando.ExecuteNonQuery()
             comando.Parameters.Clear()
-            If PorcenProcesar > 0 Then
+            If Val(PorcenProcesar) <> 0 Then
                 Auditoria.InsertarTabla("Precios", "Actualización de Precios", "Porcentaje de ajuste: " & PorcenProcesar & " Lista Precio Desde: " & funcion.Descripcion_Tabla("DESLISTA", "TIPOLISTA", "CODLISTA", desdeLista, CodEmpresa) & " Lista Precio Hasta: " & funcion.Descripcion_Tabla("DESLISTA", "TIPOLISTA", "CODLISTA", hastaLista, CodEmpresa) & " Familia Desde: " & funcion.Descripcion_Tabla("DESFAMILIA", "FAMILIA", "CODFAMILIA", desdeFamilia, CodEmpresa) & " Familia Hasta: " & funcion.Descripcion_Tabla("DESFAMILIA", "FAMILIA", "CODFAMILIA", hastaFamilia, CodEmpresa) & " Linea Desde: " & funcion.Descripcion_Tabla("DESLINEA", "LINEA", "CODLINEA", desdeLinea, CodEmpresa) & " Linea Hasta: " & funcion.Descripcion_Tabla("DESLINEA", "LINEA", "CODLINEA", hastaLinea, CodEmpresa) & " Rubro Desde: " & funcion.Descripcion_Tabla("DESRUBRO", "RUBRO", "CODRUBRO", desdeRubro, CodEmpresa) & " Rubro Hasta: " & funcion.Descripcion_Tabla("DESRUBRO", "RUBRO", "CODRUBRO", hastaRubro, CodEmpresa) & " Producto Desde: " & funcion.Descripcion_Tabla("DESPRODUCTO", "PRODUCTOS", "CODPRODUCTO", desdeProducto, CodEmpresa) & " Producto Hasta: " & funcion.Descripcion_Tabla("DESPRODUCTO", "PRODUCTOS", "CODPRODUCTO", hastaProducto, CodEmpresa), 0, 1, 0, Codigo_Usuario, CodEmpresa, comando)
                 tr.Commit()
             Else
@@ -100,6 +100,7 @@ Public Class ActualizacionPrecio
             Return 1000000001
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn2)
         End Try
     End Function
     Public Function actualizaPrecioCambio(ByVal CodEmpresa As Long, ByVal CambioDirecto As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, ByVal codmoneda2 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
@@ -133,6 +134,7 @@ Public Class ActualizacionPrecio
             While dr2.Read()
                 codA = dr2("CONTAR")
             End While
+            dr2.Close()
 
             comando.Parameters.AddWithValue("@cambio", Decimal.Parse(CambioDirecto, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture))
             Me.sql = "UPDATE PRECIO SET PRECIOVENTA = round(PRECIOVENTA * @cambio," & CanDecimales & "), CODMONEDA = " & codmoneda2 & " FROM PRECIO PC, LINEA L, RUBRO R, PRODUCTOS P WHERE PC.CODEMPRESA = " & CodEmpresa & " AND PC.CODPRODUCTO = P.CODPRODUCTO AND P.CODLINEA = L.CODLINEA AND P.CODRUBRO = R.CODRUBRO "
@@ -158,6 +160,7 @@ Public Class ActualizacionPrecio
             Return 1000000001
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn2)
         End Try
     End Function
     Public Function contar(ByVal Sentencia_sql As String) As SqlDataReader
@@ -169,7 +172,7 @@ Public Class ActualizacionPrecio
         strSelect = Sentencia_sql
         Try
             cmd = New SqlCommand(strSelect, cnn)
-            dr2 = cmd.ExecuteReader
+            dr2 = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr2
         Finally
         End Try
@@ -219,6 +222,7 @@ Public Class ActualizacionPrecio
             While dr2.Read()
                 codA = dr2("CONTAR")
             End While
+            dr2.Close()
             Return codA
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -232,6 +236,7 @@ Public Class ActualizacionPrecio
             Return 1000000001
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn2)
         End Try
     End Function
     Public Function actualizaCostoCambioDirecto(ByVal CodEmpresa As Long, ByVal CambioDirecto As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, ByVal codmoneda2 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
@@ -264,6 +269,7 @@ Public Class ActualizacionPrecio
             While dr2.Read()
                 codA = dr2("CONTAR")
             End While
+            dr2.Close()
 
             comando.Parameters.AddWithValue("@cambio", Decimal.Parse(CambioDirecto, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture))
             Me.sql = "UPDATE PRODUCTOS SET  COSTOPP  = round(COSTOPP * @cambio," & CanDecimales & "), " _
@@ -294,6 +300,7 @@ Public Class ActualizacionPrecio
             Return 1000000001
         Finally
             ser.Cerrar(cnn)
+            ser.Cerrar(cnn2)
         End Try
     End Function
 End Class
