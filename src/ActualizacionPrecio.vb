@@ -27,11 +27,9 @@ Public Class ActualizacionPrecio
     Public Function actualizaPrecio(ByVal CodEmpresa As Long, ByVal PorcenProcesar As String, ByVal CanDecimales As Integer, ByVal ImporteFijo As String, ByVal Afectar As Boolean, ByVal Codigo_Usuario As Long, ByVal desdeFamilia As Long, ByVal hastaFamilia As Long, ByVal desdeLinea As Long, ByVal hastaLinea As Long, ByVal desdeRubro As Long, ByVal hastaRubro As Long, ByVal desdeProducto As Long, ByVal hastaProducto As Long, ByVal desdeLista As Long, ByVal hastaLista As Long, Optional ByVal CondicionTipoCliente As String = "", Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "", Optional ByVal condicionesAfecta As String = "") As Long
         Dim codA As Long
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         ser = New BD.ABD
-        cnn2 = New SqlConnection
         cnn2 = ser.Abrir
 
         Dim comando As SqlCommand = cnn.CreateCommand
@@ -106,11 +104,9 @@ Public Class ActualizacionPrecio
     Public Function actualizaPrecioCambio(ByVal CodEmpresa As Long, ByVal CambioDirecto As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, ByVal codmoneda2 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
         Dim codA As Long
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         ser = New BD.ABD
-        cnn2 = New SqlConnection
         cnn2 = ser.Abrir
 
         Dim comando As SqlCommand = cnn.CreateCommand
@@ -122,7 +118,6 @@ Public Class ActualizacionPrecio
         strFecha = b
 
         Try
-            sql2 = ""
             sql2 = "SELECT count(*) as CONTAR FROM LINEA L, RUBRO R, PRODUCTOS P, PRECIO PC  WHERE PC.CODEMPRESA = " & CodEmpresa & " AND PC.CODPRODUCTO = P.CODPRODUCTO AND P.CODLINEA = L.CODLINEA AND P.CODRUBRO = R.CODRUBRO "
             If CondicionMoneda <> "" Then
                 sql2 += CondicionMoneda
@@ -180,11 +175,9 @@ Public Class ActualizacionPrecio
     Public Function actualizaCostoenPorcentaje(ByVal CodEmpresa As Long, ByVal PorcenProcesar As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
         Dim codA As Long
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         ser = New BD.ABD
-        cnn2 = New SqlConnection
         cnn2 = ser.Abrir
 
         Dim comando As SqlCommand = cnn.CreateCommand
@@ -209,7 +202,6 @@ Public Class ActualizacionPrecio
             comando.CommandText = sql
             comando.ExecuteNonQuery()
 
-            sql2 = ""
             sql2 = "SELECT count(*) as CONTAR FROM LINEA L, RUBRO R, PRODUCTOS P, PRECIO PC  WHERE PC.CODEMPRESA = " & CodEmpresa & " AND PC.CODPRODUCTO = P.CODPRODUCTO AND P.CODLINEA = L.CODLINEA AND P.CODRUBRO = R.CODRUBRO "
             If CondicionMoneda <> "" Then
                 sql2 += CondicionMoneda
@@ -242,11 +234,9 @@ Public Class ActualizacionPrecio
     Public Function actualizaCostoCambioDirecto(ByVal CodEmpresa As Long, ByVal CambioDirecto As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, ByVal codmoneda2 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
         Dim codA As Long
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         ser = New BD.ABD
-        cnn2 = New SqlConnection
         cnn2 = ser.Abrir
 
         Dim comando As SqlCommand = cnn.CreateCommand
@@ -257,7 +247,6 @@ Public Class ActualizacionPrecio
         b = Date.Parse(Now, formato)
         strFecha = b
         Try
-            sql2 = ""
             sql2 = "SELECT count(*) as CONTAR FROM LINEA L, RUBRO R, PRODUCTOS P, PRECIO PC  WHERE PC.CODEMPRESA = " & CodEmpresa & " AND PC.CODPRODUCTO = P.CODPRODUCTO AND P.CODLINEA = L.CODLINEA AND P.CODRUBRO = R.CODRUBRO "
             If CondicionMoneda <> "" Then
                 sql2 += CondicionMoneda
