@@ -159,18 +159,10 @@ Public Class ActualizacionPrecio
         End Try
     End Function
     Public Function contar(ByVal Sentencia_sql As String) As SqlDataReader
-        Dim serLocal As New BD.ABD
-        Dim cnn As New SqlConnection
-        serLocal = New BD.ABD
-        cnn = ser.Abrir
-        Dim strSelect As String = ""
-        strSelect = Sentencia_sql
-        Try
-            cmd = New SqlCommand(strSelect, cnn)
-            dr2 = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr2
-        Finally
-        End Try
+        Dim cnn As SqlConnection = ser.Abrir
+        cmd = New SqlCommand(Sentencia_sql, cnn)
+        dr2 = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+        Return dr2
     End Function
     Public Function actualizaCostoenPorcentaje(ByVal CodEmpresa As Long, ByVal PorcenProcesar As String, ByVal CanDecimales As Integer, ByVal codmoneda1 As Long, Optional ByVal CondicionMoneda As String = "", Optional ByVal condiciones As String = "") As Long
         Dim codA As Long
